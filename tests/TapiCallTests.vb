@@ -1,0 +1,39 @@
+Imports Xunit
+
+Public Class TapiCallTests
+
+    <Fact>
+    Public Sub InitializeIsRefusedByTheSerialNumberCheckAndLeavesNoDevice()
+        Dim tapi As New TapiCall()
+        Dim errors As New List(Of String)
+        AddHandler tapi.OnError, Sub(code, message) errors.Add(code.ToString() + " " + message)
+        tapi.Initialize()
+        Assert.Equal({"1 Serial number is not valid: YOUR-TAPIEX-SERIAL-NUMBER"}, errors)
+        Assert.Equal(0, tapi.NumberOfTapiDevices())
+        Dim ex As Exception = Assert.Throws(Of Exception)(Sub() tapi.StartCall2("Modem", "5551234"))
+        Assert.Equal("Tapi Device name invalid", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub StartCallOnADeviceIdThatNoLineHasThrows()
+        Dim tapi As New TapiCall()
+        tapi.Initialize()
+        Assert.Throws(Of ArgumentException)(Sub() tapi.StartCall(3, "5551234"))
+    End Sub
+
+    <Fact>
+    Public Sub TheToneTablesNameTheirCountriesAfterInitialize()
+        Dim tapi As New TapiCall()
+        tapi.Initialize()
+        Assert.Equal(16, tapi.NumberOfCountries())
+        Assert.Equal("Belgium", tapi.GetCountry(0))
+        Assert.Equal("United States", tapi.GetCountry(tapi.CountryIndex))
+        Assert.Equal("Unknown", tapi.GetCountry(17))
+    End Sub
+
+    <Fact>
+    Public Sub AssemblyVersionIsTheLibrarysFileVersion()
+        Assert.Equal(FileVersionInfo.GetVersionInfo(GetType(TapiCall).Assembly.Location).FileVersion, New TapiCall().AssemblyVersion())
+    End Sub
+
+End Class
