@@ -67,11 +67,12 @@ Namespace PopObjects
             Dim i As Integer = 0
             Dim name As String = Nothing
             Do While i < lines.Count AndAlso lines(i).Length > 0
+                Dim colon As Integer = lines(i).IndexOf(":"c)
                 If Char.IsWhiteSpace(lines(i)(0)) Then
                     If name IsNot Nothing Then m_headers(name) = m_headers(name) & " " & lines(i).Trim()
-                ElseIf lines(i).IndexOf(":"c) > 0 Then
-                    name = lines(i).Substring(0, lines(i).IndexOf(":"c)).Trim()
-                    m_headers(name) = lines(i).Substring(lines(i).IndexOf(":"c) + 1).Trim()
+                ElseIf colon > 0 Then
+                    name = lines(i).Substring(0, colon).Trim()
+                    m_headers(name) = lines(i).Substring(colon + 1).Trim()
                 End If
                 i += 1
             Loop
@@ -83,9 +84,10 @@ Namespace PopObjects
                 Dim delimiter As String = "--" & Regex.Match(Header("Content-Type"), "boundary=""?([^"";]+)""?", RegexOptions.IgnoreCase).Groups(1).Value
                 Dim part As List(Of String) = Nothing
                 For Each bodyLine As String In bodyLines
-                    If bodyLine.TrimEnd() = delimiter OrElse bodyLine.TrimEnd() = delimiter & "--" Then
+                    Dim trimmed As String = bodyLine.TrimEnd()
+                    If trimmed = delimiter OrElse trimmed = delimiter & "--" Then
                         If part IsNot Nothing Then m_parts.Add(String.Join(vbCrLf, part))
-                        If bodyLine.TrimEnd() <> delimiter Then Exit For
+                        If trimmed <> delimiter Then Exit For
                         part = New List(Of String)
                     ElseIf part IsNot Nothing Then
                         part.Add(bodyLine)
