@@ -44,12 +44,8 @@ Module Program
         Sip = New SIPCall()
         Console.WriteLine("SIPCall.Initialize: " & Sip.Initialize())
         For i As Integer = 0 To Sip.GetNumberOfNetworkInterfaces() - 1
-            Try
-                Console.WriteLine("SIPCall.GetNetworkInterface(" & i & "): " & Sip.GetNetworkInterface(i).ToString())
-            Catch ex As Exception
-                ' An interface with no address has no first address to report.
-                Console.WriteLine("SIPCall.GetNetworkInterface(" & i & ") failed: " & ex.Message)
-            End Try
+            ' An interface with no address gives Nothing.
+            Console.WriteLine("SIPCall.GetNetworkInterface(" & i & "): " & If(Sip.GetNetworkInterface(i)?.ToString(), "Nothing"))
         Next
 
         Tapi = New TapiCall()

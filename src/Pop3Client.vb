@@ -51,6 +51,9 @@ Public Class Pop3Client
                 m_socketStream.WriteTimeout = Timeout * 1000
             End If
         Catch e As Exception
+            ' The connection is closed, so that CloseConnection and OpenInbox find none half open.
+            m_tcpClient.Close()
+            m_tcpClient = Nothing
             Throw New PopObjects.Pop3ConnectException(e.Message)
         End Try
 
@@ -89,12 +92,12 @@ Public Class Pop3Client
     Private Sub LoginToInbox()
         Send("user " + m_userName)
         Dim r As String = GetPop3String()
-        If (Not r.Substring(0, 3).Equals("+OK")) Then
+        If r.Length < 3 OrElse (Not r.Substring(0, 3).Equals("+OK")) Then
             Throw New PopObjects.Pop3LoginException("login not accepted")
         End If
         Send("pass " + m_password)
         r = GetPop3String()
-        If (Not r.Substring(0, 3).Equals("+OK")) Then
+        If r.Length < 3 OrElse (Not r.Substring(0, 3).Equals("+OK")) Then
             Throw New PopObjects.Pop3LoginException("login/password not accepted")
         End If
     End Sub
@@ -119,7 +122,9 @@ Public Class Pop3Client
         Dim m As Match = Regex.Match(r, "^.*\+OK.*$")
         If m.Success Then
             success = True
-            '   We set the current position to 0 meaning the current email is null
+            '   We set the current position to 0 meaning the current email is null, and NextEmail
+            '   goes on with the message after the deleted one
+            m_directPosition = m_inboxPosition + 1
             m_inboxPosition = 0
         End If
         Return success

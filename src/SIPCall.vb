@@ -251,6 +251,8 @@ Public Class SIPCall
 
     Private Sub OnRegistered() Handles SipOcx.OnRegister
         Call Me.MyTrace("SIPCall.OnRegistered")
+        ' An accepted registration answered its challenges, so a refresh starts counting anew.
+        p401Count = 0
         RaiseEvent Registered()
     End Sub
 
@@ -266,7 +268,8 @@ Public Class SIPCall
 
     Private Sub OnToneReceived(ByVal Line As Integer, ByVal Digit As String) Handles SipOcx.OnToneReceived
         Call Me.MyTrace("SIPCall.OnToneReceived(" + Digit + ")")
-        RaiseEvent ToneReceived(Integer.Parse(Digit))
+        ' Digits give 0 to 9; *, # and A to D give 10 to 15, as in RFC 4733's telephone events.
+        RaiseEvent ToneReceived("0123456789*#ABCD".IndexOf(Digit))
     End Sub
 
     Private Sub SipOcx_OnDisconnectCall(ByVal LineNo As Integer) Handles SipOcx.OnDisconnectCall
@@ -288,6 +291,9 @@ Public Class SIPCall
     Private Sub SipOcx_OnFailToConnect(ByVal LineNo As Integer) Handles SipOcx.OnFailToConnect
         Me.ConnectTimer.Stop()
         Call Me.MyTrace("SIPCall.OnFailToConnect")
+        Me.pOverallStatus = 408
+        Me.pLastStatusMsg = "Call failed to connect"
+        RaiseEvent OnError(Me.pOverallStatus, Me.pLastStatusMsg)
     End Sub
 
     Private Sub SipOcx_OnGeneralFailureResponse(ByVal LineNo As Integer, ByVal StatusCode As Integer, ByVal ReasonPhrase As String) Handles SipOcx.OnGeneralFailureResponse
@@ -302,13 +308,14 @@ Public Class SIPCall
     End Sub
 
     Private Sub SipOcx_OnIncomingDiagnostic(ByVal MsgSIP As String, ByVal FromIP As String, ByVal FromPort As Integer) Handles SipOcx.OnIncomingDiagnostic
-        ' Raw SIP text is scanned for status codes surrounded by spaces. String.Contains is
-        ' ordinal and is not affected by Option Compare Text.
-        If MsgSIP.Contains(" 401 ") Then
+        ' The status line of the raw SIP text is read for the status code. String.StartsWith is
+        ' not affected by Option Compare Text.
+        If MsgSIP.StartsWith("SIP/2.0 401 ") Then
             Me.p401Count += 1
             ' Two 401 challenges are tolerated. On the third, authentication fails and the SDK is
-            ' shut down. Initialize resets this counter before starting it again.
+            ' shut down. Initialize, Connect and each accepted registration reset this counter.
             If Me.p401Count > 2 Then
+                Me.ConnectTimer.Stop()
                 Me.pOverallStatus = 401
                 Me.pLastStatusMsg = "Authentication failed"
                 RaiseEvent OnError(Me.pOverallStatus, Me.pLastStatusMsg)
@@ -316,7 +323,7 @@ Public Class SIPCall
                 Return
             End If
         End If
-        If MsgSIP.Contains(" 180 ") Then
+        If MsgSIP.StartsWith("SIP/2.0 180 ") Then
             Me.pRingCount += 1
             ' The first two 180 messages raise no Alert. From the third on, each one raises Alert
             ' through the same handler the SDK uses.
@@ -546,7 +553,7 @@ Public Class SIPCall
 
     ''' <summary>
     ''' Zero when no error is recorded. Otherwise this holds a SIP status, an SDK error code, or a
-    ''' value set here (5, 401, 480, 489).
+    ''' value set here (5, 401, 408, 480, 489).
     ''' </summary>
     Public ReadOnly Property OverallStatus() As Integer
         Get
@@ -641,8 +648,8 @@ Public Class SIPCall
     End Function
 
     ''' <summary>
-    ''' Index is zero-based, in the order returned by GetAllNetworkInterfaces. An out-of-range index
-    ''' returns Nothing.
+    ''' Index is zero-based, in the order returned by GetAllNetworkInterfaces. An out-of-range index,
+    ''' or an interface with no unicast address, returns Nothing.
     ''' </summary>
     Public Function GetNetworkInterface(ByVal Index As Integer) As NetworkInterface
         Dim NetItem As System.Net.NetworkInformation.NetworkInterface
@@ -651,6 +658,7 @@ Public Class SIPCall
         Catch ex As Exception
             Return Nothing
         End Try
+        If NetItem.GetIPProperties.UnicastAddresses.Count = 0 Then Return Nothing
         ' Reports the first unicast address of the interface, whatever its address family.
         Return New SIPCall.NetworkInterface(NetItem.Name, NetItem.GetIPProperties.UnicastAddresses(0).Address.ToString)
     End Function

@@ -183,6 +183,7 @@ Public Class SmtpClient
     ''' </summary>
     Public Function AddAttachment(ByVal FileName As String) As Integer
         Try
+            _Status = 0
             Message.Attachments.Add(New Mail.Attachment(FileName))
         Catch ex As Exception
             _Status = -1

@@ -235,7 +235,7 @@ Public Class TapiCall
     Public Sub StartCall2(ByVal DeviceName As String, ByVal PhoneNumber As String)
         MyTrace("StartCall2(" + DeviceName + "," + PhoneNumber + ")")
         Dim i As Integer
-        For i = 0 To NumberOfTapiDevices() - 1
+        For i = 1 To NumberOfTapiDevices()
             Dim TapiDev As TapiDevice
             TapiDev = GetTapiDevice(i)
             ' if the device name matches, start the call on it
@@ -663,7 +663,7 @@ Public Class TapiCall
             ' so to get the frequency of an index of this array, I use (idx/(array_size-1))*(self F_Sample/2) where
             ' the array size count includes both 0 and Fsample/2 because an array of two size can represent 8000 hz (fsample/2)
             nFrequencies = m_Call.WaveAnalysis.GetFreqDBArray(afrequencies)
-            For idx = 1 To nFrequencies
+            For idx = 0 To nFrequencies - 1
                 ' freq has half the data rate ss based upon the sampling rate selected set in frequencyscale property (default 8000hz)
                 freq = Fix(idx * (4000 / (nFrequencies - 1)))
                 dbtempvalue = Fix(afrequencies(idx))
@@ -702,11 +702,11 @@ Public Class TapiCall
         Dim Accuracy As Single
 
         MyTrace("  measuredvalue=" + Value1.ToString() + ";targetvalue=" + Value2.ToString())
-        ' A zero on either side never matches, so a table entry whose second frequency is 0 fails
-        ' any test that includes it. A measured value of exactly -1 always matches, whatever the
-        ' target.
+        ' A zero on either side matches only a zero, so a table entry whose second frequency is 0
+        ' matches a tone reported with no second frequency. A measured value of exactly -1 always
+        ' matches a non-zero target.
         If Value1 = 0 Or Value2 = 0 Then
-            MatchValues = False
+            MatchValues = (Value1 = Value2)
         ElseIf (Value1 = -1) Then
             ' anything with  number and -1 (which forces the next highest number when calculating the error)
             ' anything and -1 is assumed to be a duration to be compared to -1
@@ -882,7 +882,7 @@ Public Class TapiCall
         RingBackTones(i) = SetAttr_Renamed(440, 1, 480, 0, 2) : i += 1     ' Taiwan 18
         RingBackTones(i) = SetAttr_Renamed(440, 2, 480, 0, 4) : i += 1     ' USA 19
         RingBackTones(i) = SetAttr_Renamed(400, 0.4, 450, 0, 0.2) : i += 1 ' UK
-        ' australia 21
+        RingBackTones(i) = SetAttr_Renamed(400, 0.4, 425, 0, 0.2) : i += 1 ' australia 21
         CountryMax = i
     End Sub
 
@@ -901,6 +901,7 @@ Public Class TapiCall
         BusyTones(i) = SetAttr_Renamed(400, 0.5) : i += 1               ' Japan  6
         BusyTones(i) = SetAttr_Renamed(425, 0.5) : i += 1               ' Netherlands  7
         BusyTones(i) = SetAttr_Renamed(425, 0.5) : i += 1               ' Norway 8
+        BusyTones(i) = SetAttr_Renamed(425, 0.75) : i += 1              ' Singapore 9
         BusyTones(i) = SetAttr_Renamed(270, 0.75, 320) : i += 1      ' South Korea  0.5 secs on; 0.5 off
         BusyTones(i) = SetAttr_Renamed(480, 0.5, 620) : i += 1       ' Sweden
         BusyTones(i) = SetAttr_Renamed(425, 0.25) : i += 1             ' Switzerland (504Hz)

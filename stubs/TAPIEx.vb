@@ -101,9 +101,10 @@ Namespace TAPIEXLib
         Public ReadOnly Property ErrCode() As Integer
         Public ReadOnly Property ErrString() As String = ""
         ''' <summary>
-        ''' The TAPI lines found by initialize. It stays empty, since initialize always refuses.
+        ''' The TAPI lines found by initialize, indexed from 1 as TapiCall reads them. It stays
+        ''' empty, since initialize always refuses.
         ''' </summary>
-        Public ReadOnly Property Lines() As New List(Of ITAPILine)
+        Public ReadOnly Property Lines() As New Collection
 
         Public Event OnCallInfoChanged(ByVal m_Call As ITAPICall, ByVal CallInfoState As LINECALLINFOSTATE)
         Public Event OnBusy(ByVal m_Call As ITAPICall, ByVal BusyMode As LINEBUSYMODE)

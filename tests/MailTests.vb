@@ -145,6 +145,8 @@ Last line
         Assert.True(pop.DeleteEmail(1))
         Assert.True(pop.GetEmail(2))
         Assert.True(pop.DeleteCurrentEmail())
+        Assert.True(pop.NextEmail())
+        Assert.Equal(3, pop.Position)
         pop.CloseConnection()
 
         pop = OpenInbox()
@@ -166,6 +168,7 @@ Last line
         Dim smtp As SmtpClient = NewSmtpClient(11111)
         Assert.Equal(-1, smtp.AddAttachment("/no/such/file.txt"))
         Assert.NotEmpty(smtp.StatusMessage)
+        Assert.Equal(0, smtp.AddAttachment(GetType(MailTests).Assembly.Location))
         Assert.Equal(-1, smtp.Send())
         Assert.NotEqual("Success", smtp.StatusMessage)
         Assert.Equal("", smtp.ToAddress)
