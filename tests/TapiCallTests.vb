@@ -49,6 +49,7 @@ Public Class TapiCallTests
         ' Germany's busy tone has one frequency; South Korea comes after Singapore; Australia is last.
         Assert.Equal({CInt(TapiCall.ToneType.BUSY)}, hear(3, 425, 0, 500))
         Assert.Equal({CInt(TapiCall.ToneType.BUSY)}, hear(10, 270, 320, 750))
+        Assert.Equal({CInt(TapiCall.ToneType.BUSY)}, hear(16, 400, 0, 400))
         Assert.Equal({CInt(TapiCall.ToneType.RINGBACK)}, hear(16, 400, 425, 400))
     End Sub
 
