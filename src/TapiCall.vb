@@ -847,16 +847,11 @@ Public Class TapiCall
     ''' 3.35 gives 3350 - 335 = 3015 ms. The tables are filled during Initialize, so a later change
     ''' to Accuracy does not alter the stored silences until Initialize runs again.
     ''' </summary>
-    Private Function SetAttr_Renamed(ByVal freq1 As Short, ByVal Duration1 As Single, Optional ByVal Freq2 As Short = 0, Optional ByVal Duration2 As Single = 0, Optional ByVal Silence As Single = 0) As TONE_ATTR
-        Dim SilenceDuration As Integer
-
+    Private Function MakeToneAttr(ByVal freq1 As Short, ByVal Duration1 As Single, Optional ByVal Freq2 As Short = 0, Optional ByVal Duration2 As Single = 0, Optional ByVal Silence As Single = 0) As TONE_ATTR
         Silence *= 1000
         Silence -= Silence * _Accuracy
 
-        SilenceDuration = Silence
-
-
-        Return (New TONE_ATTR() With {.FirstFreq = freq1, .SecondFreq = Freq2, .FirstDuration = Duration1, .SecondDuration = Duration2, .Silence = SilenceDuration})
+        Return New TONE_ATTR() With {.FirstFreq = freq1, .SecondFreq = Freq2, .FirstDuration = Duration1, .SecondDuration = Duration2, .Silence = Silence}
 
     End Function
 
@@ -866,23 +861,23 @@ Public Class TapiCall
     Private Sub FillRingbackData()
         Dim i As Short
 
-        RingBackTones(i) = SetAttr_Renamed(450, 1, 0, 0, 3) : i += 1             ' Belgium   0
-        RingBackTones(i) = SetAttr_Renamed(450, 1, 0, 0, 4) : i += 1   ' China 2
-        RingBackTones(i) = SetAttr_Renamed(400, 1.65, 0, 0, 3.35) : i += 1  ' France 3
-        RingBackTones(i) = SetAttr_Renamed(425, 1, 0, 0, 4) : i += 1       ' Germany 4
-        RingBackTones(i) = SetAttr_Renamed(400, 1, 450, 0, 3) : i += 1 ' Israel  5
-        RingBackTones(i) = SetAttr_Renamed(425, 1, 0, 0, 4) : i += 1 ' Italy 7
-        RingBackTones(i) = SetAttr_Renamed(384, 1, 416, 0, 2) : i += 1 ' Japan    383 + 415 Hz O
-        RingBackTones(i) = SetAttr_Renamed(425, 1, 0, 0, 4) : i += 1     ' Netherlands 9
-        RingBackTones(i) = SetAttr_Renamed(425, 1, 0, 0, 4) : i += 1     ' Norway 10
-        RingBackTones(i) = SetAttr_Renamed(400, 0.4, 0, 0.2, 0.4) : i += 1 ' Singapore 12
-        RingBackTones(i) = SetAttr_Renamed(440, 1, 480, 0, 2) : i += 1  ' Korea    20 ms on; 40 ms off
-        RingBackTones(i) = SetAttr_Renamed(425, 1, 0, 0, 4) : i += 1       ' Sweden 16
-        RingBackTones(i) = SetAttr_Renamed(425, 1, 0, 0, 4) : i += 1       ' Switzerland 17
-        RingBackTones(i) = SetAttr_Renamed(440, 1, 480, 0, 2) : i += 1     ' Taiwan 18
-        RingBackTones(i) = SetAttr_Renamed(440, 2, 480, 0, 4) : i += 1     ' USA 19
-        RingBackTones(i) = SetAttr_Renamed(400, 0.4, 450, 0, 0.2) : i += 1 ' UK
-        RingBackTones(i) = SetAttr_Renamed(400, 0.4, 425, 0, 0.2) : i += 1 ' australia 21
+        RingBackTones(i) = MakeToneAttr(450, 1, 0, 0, 3) : i += 1             ' Belgium   0
+        RingBackTones(i) = MakeToneAttr(450, 1, 0, 0, 4) : i += 1   ' China 2
+        RingBackTones(i) = MakeToneAttr(400, 1.65, 0, 0, 3.35) : i += 1  ' France 3
+        RingBackTones(i) = MakeToneAttr(425, 1, 0, 0, 4) : i += 1       ' Germany 4
+        RingBackTones(i) = MakeToneAttr(400, 1, 450, 0, 3) : i += 1 ' Israel  5
+        RingBackTones(i) = MakeToneAttr(425, 1, 0, 0, 4) : i += 1 ' Italy 7
+        RingBackTones(i) = MakeToneAttr(384, 1, 416, 0, 2) : i += 1 ' Japan    383 + 415 Hz O
+        RingBackTones(i) = MakeToneAttr(425, 1, 0, 0, 4) : i += 1     ' Netherlands 9
+        RingBackTones(i) = MakeToneAttr(425, 1, 0, 0, 4) : i += 1     ' Norway 10
+        RingBackTones(i) = MakeToneAttr(400, 0.4, 0, 0.2, 0.4) : i += 1 ' Singapore 12
+        RingBackTones(i) = MakeToneAttr(440, 1, 480, 0, 2) : i += 1  ' Korea    20 ms on; 40 ms off
+        RingBackTones(i) = MakeToneAttr(425, 1, 0, 0, 4) : i += 1       ' Sweden 16
+        RingBackTones(i) = MakeToneAttr(425, 1, 0, 0, 4) : i += 1       ' Switzerland 17
+        RingBackTones(i) = MakeToneAttr(440, 1, 480, 0, 2) : i += 1     ' Taiwan 18
+        RingBackTones(i) = MakeToneAttr(440, 2, 480, 0, 4) : i += 1     ' USA 19
+        RingBackTones(i) = MakeToneAttr(400, 0.4, 450, 0, 0.2) : i += 1 ' UK
+        RingBackTones(i) = MakeToneAttr(400, 0.4, 425, 0, 0.2) : i += 1 ' australia 21
         CountryMax = i
     End Sub
 
@@ -892,23 +887,23 @@ Public Class TapiCall
     ''' </summary>
     Private Sub FillBusyData()
         Dim i As Short
-        BusyTones(i) = SetAttr_Renamed(450, 0.15) : i += 1           ' Belgium '0
-        BusyTones(i) = SetAttr_Renamed(450, 0.35) : i += 1              'China 1
-        BusyTones(i) = SetAttr_Renamed(440, 0.5) : i += 1               ' France 2
-        BusyTones(i) = SetAttr_Renamed(425, 0.5) : i += 1               ' Germany 3
-        BusyTones(i) = SetAttr_Renamed(400, 0.5) : i += 1               ' Israel 4
-        BusyTones(i) = SetAttr_Renamed(425, 0.5) : i += 1               ' Italy  5
-        BusyTones(i) = SetAttr_Renamed(400, 0.5) : i += 1               ' Japan  6
-        BusyTones(i) = SetAttr_Renamed(425, 0.5) : i += 1               ' Netherlands  7
-        BusyTones(i) = SetAttr_Renamed(425, 0.5) : i += 1               ' Norway 8
-        BusyTones(i) = SetAttr_Renamed(425, 0.75) : i += 1              ' Singapore 9
-        BusyTones(i) = SetAttr_Renamed(270, 0.75, 320) : i += 1      ' South Korea  0.5 secs on; 0.5 off
-        BusyTones(i) = SetAttr_Renamed(480, 0.5, 620) : i += 1       ' Sweden
-        BusyTones(i) = SetAttr_Renamed(425, 0.25) : i += 1             ' Switzerland (504Hz)
-        BusyTones(i) = SetAttr_Renamed(425, 0.5) : i += 1             ' Taiwan
-        BusyTones(i) = SetAttr_Renamed(480, 0.5, 620) : i += 1      ' USA
-        BusyTones(i) = SetAttr_Renamed(480, 0.5, 620) : i += 1        'UnitedKingdom
-        BusyTones(i) = SetAttr_Renamed(400, 0.4) : i += 1               ' "Australia"
+        BusyTones(i) = MakeToneAttr(450, 0.15) : i += 1           ' Belgium '0
+        BusyTones(i) = MakeToneAttr(450, 0.35) : i += 1              'China 1
+        BusyTones(i) = MakeToneAttr(440, 0.5) : i += 1               ' France 2
+        BusyTones(i) = MakeToneAttr(425, 0.5) : i += 1               ' Germany 3
+        BusyTones(i) = MakeToneAttr(400, 0.5) : i += 1               ' Israel 4
+        BusyTones(i) = MakeToneAttr(425, 0.5) : i += 1               ' Italy  5
+        BusyTones(i) = MakeToneAttr(400, 0.5) : i += 1               ' Japan  6
+        BusyTones(i) = MakeToneAttr(425, 0.5) : i += 1               ' Netherlands  7
+        BusyTones(i) = MakeToneAttr(425, 0.5) : i += 1               ' Norway 8
+        BusyTones(i) = MakeToneAttr(425, 0.75) : i += 1              ' Singapore 9
+        BusyTones(i) = MakeToneAttr(270, 0.75, 320) : i += 1      ' South Korea  0.5 secs on; 0.5 off
+        BusyTones(i) = MakeToneAttr(480, 0.5, 620) : i += 1       ' Sweden
+        BusyTones(i) = MakeToneAttr(425, 0.25) : i += 1             ' Switzerland (504Hz)
+        BusyTones(i) = MakeToneAttr(425, 0.5) : i += 1             ' Taiwan
+        BusyTones(i) = MakeToneAttr(480, 0.5, 620) : i += 1      ' USA
+        BusyTones(i) = MakeToneAttr(480, 0.5, 620) : i += 1        'UnitedKingdom
+        BusyTones(i) = MakeToneAttr(400, 0.4) : i += 1               ' "Australia"
     End Sub
 
     Public Function NumberOfCountries() As Integer
