@@ -148,7 +148,7 @@ Public Class TapiCall
                         Else
                             id = myTapiLine.CommDevice
                         End If
-                        MyTrace((myTapiLine.DeviceName & " (id=" & myTapiLine.DeviceID.ToString() & ";port=") + id & ")")
+                        MyTrace(myTapiLine.DeviceName & " (id=" & myTapiLine.DeviceID.ToString() & ";port=" & id & ")")
                         MyTrace("  call=" & myTapiLine.Caps.Call_Features_Str)
                         MyTrace("  line=" & myTapiLine.Caps.Line_Features_Str)
                         MyTrace("  media=" & myTapiLine.Caps.Media_Modes_Str)
