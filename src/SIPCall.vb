@@ -79,7 +79,7 @@ Public Class SIPCall
         pConnectionTimeout = 15
         ConnectTimer = New System.Timers.Timer
 
-        Me.SipOcx = CType(New VaxVoIPSIPClass, VaxVoIPSIP)
+        Me.SipOcx = New VaxVoIPSIPClass
         Me.SipOcx.SetLicenceKey("YOUR-VAXVOIP-LICENCE-KEY")
     End Sub
 
