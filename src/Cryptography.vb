@@ -27,7 +27,7 @@ Public Class Cryptography
         Catch ex As Exception
             Return Value
         End Try
-        Return System.Text.ASCIIEncoding.UTF8.GetString(ms.ToArray)
+        Return System.Text.Encoding.UTF8.GetString(ms.ToArray)
     End Function
     Function EncryptString(ByVal Value As String, Optional ByVal Key As String = "") As String
         Dim cryptoProvider As New DESCryptoServiceProvider
